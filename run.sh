@@ -64,7 +64,7 @@ case "${1:-}" in
         build
         trap stop EXIT
         start
-        SITE_URL="http://127.0.0.1:$PORT" dotnet test tests/ReportPage.Tests.vbproj -nologo
+        SITE_URL="http://127.0.0.1:$PORT" REQUEST_LOG="$RUN/nginx-access.log" dotnet test tests/ReportPage.Tests.vbproj -nologo
         ;;
     *)
         echo "usage: $0 start|test" >&2

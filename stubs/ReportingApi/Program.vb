@@ -20,16 +20,17 @@ Module Program
         listener.Start()
         Do
             Dim context = listener.GetContext()
+            Dim body As Byte() = {}
             Try
-                context.Response.StatusCode = Answer(context.Request, reports, args(1), context.Response.OutputStream)
+                context.Response.StatusCode = Answer(context.Request, reports, args(1), body)
             Catch ex As Exception
                 context.Response.StatusCode = 500
             End Try
-            context.Response.Close()
+            context.Response.Close(body, False)
         Loop
     End Sub
 
-    Private Function Answer(request As HttpListenerRequest, reports As JObject, apiKey As String, output As Stream) As Integer
+    Private Function Answer(request As HttpListenerRequest, reports As JObject, apiKey As String, ByRef body As Byte()) As Integer
         If request.Headers("APIKey") <> apiKey Then Return 401
         Dim match = Regex.Match(request.Url.AbsolutePath, "^/api/reporting/(\d+)$")
         If Not match.Success OrElse reports(match.Groups(1).Value) Is Nothing Then Return 404
@@ -43,8 +44,7 @@ Module Program
             Next
             If Keep(row, reportID, query, now) Then rows.Add(row)
         Next
-        Dim body = Encoding.UTF8.GetBytes(rows.ToString(Formatting.None))
-        output.Write(body, 0, body.Length)
+        body = Encoding.UTF8.GetBytes(rows.ToString(Formatting.None))
         Return 200
     End Function
 
