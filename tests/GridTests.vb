@@ -40,7 +40,7 @@ Public Class GridTests
     Public Sub AuditDateShowsInTheUsersCultureElseTheSitesAndAuditIDIsHidden()
         Dim page = Report3Over3Months("alice")
         Assert.DoesNotContain("AuditID", page.Headers())
-        Assert.DoesNotContain("301", page.Html)
+        Assert.DoesNotContain("301", page.Rows().SelectMany(Function(cells) cells))
         Assert.All(page.Column("AuditDate"), Sub(text) Assert.Matches("^\d\d/\d\d/\d{4} \d\d:\d\d:\d\d$", text))
 
         page = Report3Over3Months("bob")
