@@ -7,6 +7,7 @@ Public Class FilterTests
     Public Sub APickedSiteReachesTheApiAsSiteIDAndThePickAloneCallsNothing()
         Dim page As New Browser("alice")
         page.Open(4)
+        Assert.Matches(">-- All Site Locations --</option><option value=""0"">Internal</option><option value=""2"">London</option><option value=""1"">Sydney</option>", page.Html)
         Dim calls = Browser.ApiCalls().Length
         page.PostBack("Sites", "", "Sites", "1")
         Assert.Equal(calls, Browser.ApiCalls().Length)

@@ -34,6 +34,10 @@ Public Class GridTests
         page.PostBack("RadGrid1", "", "RadGrid1$Filter$Activity", "copied")
         Assert.Equal({"Password Copied", "Password Copied"}, page.Column("Activity"))
         Assert.Contains("Page 1 of 1, items 1 to 2 of 2", page.Html)
+
+        ' Quotes and the expression language's wildcards are taken as plain text.
+        page.PostBack("RadGrid1", "", "RadGrid1$Filter$Activity", "it's [50%]*")
+        Assert.Contains("No records to display.", page.Html)
     End Sub
 
     <Fact>

@@ -27,7 +27,7 @@ Public Class OpeningTests
     End Sub
 
     <Fact>
-    Public Sub AVisitorNotSignedInIsSentToSignInAndBack()
+    Public Sub AVisitorNotSignedInIsSentToSignIn()
         Dim page As New Browser()
         page.Open(6)
         Assert.Equal(HttpStatusCode.Found, page.Response.StatusCode)
