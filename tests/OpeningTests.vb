@@ -51,7 +51,7 @@ Public Class OpeningTests
         page.Open(8)
         page.PostBack("RunReportButton", "")
         Assert.Equal(before + 1, CInt(Browser.Sql("SELECT COUNT(*) FROM Auditing WHERE UserID = 2")))
-        Assert.Equal("Reporting	Bob Jones (2) run the report 'What user accounts are currently disabled?'.",
+        Assert.Equal("Reporting" & vbTab & "Bob Jones (2) run the report 'What user accounts are currently disabled?'.",
                      Browser.Sql("SELECT ActivityType, Description FROM Auditing WHERE UserID = 2 ORDER BY AuditID DESC LIMIT 1"))
     End Sub
 
