@@ -17,6 +17,14 @@ Partial Class admin_reporting_datareport
 
 #Region " RunReport() and RadGrid Events "
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
+        ' The session and role checks run on every request, postbacks included. Response.Redirect
+        ' with True ends the response, so a caller without the "PS Reporting" role never reaches
+        ' the setup, the audit entry or any postback event below.
+        Common.QuerySessionStatus(Page.Request.Url.AbsolutePath)
+        If Not Passwordstate.SecurityAdmin.QueryIfSecurityAdminRole("PS Reporting") Then
+            Response.Redirect("/error/nonsecurityadmin.aspx", True)
+        End If
+
         ' Runs on every request, postbacks included, so the autocomplete always has a source.
         ' Report 25 lists security groups keyed by SecurityGroupID; every other report lists users
         ' keyed by UserID.
@@ -34,19 +42,10 @@ Partial Class admin_reporting_datareport
             UserGroupLabel.Text = "Passwordstate User Account"
         End If
 
-        ' Everything below runs only on the first load. This covers the role check, the site list,
-        ' the per-report labels and control states, and the audit entry. Postbacks rely on what
-        ' was set here.
+        ' Everything below runs only on the first load. This covers the site list, the per-report
+        ' labels and control states, and the audit entry. Postbacks rely on what was set here.
         If Not Page.IsPostBack Then
-            Common.QuerySessionStatus(Page.Request.Url.AbsolutePath)
-
             litHead.Text = System.Environment.NewLine & Common.ReturnCSSStyling()
-
-            ' Response.Redirect with True ends the response, so a caller without the "PS
-            ' Reporting" role never reaches the setup or the audit entry below.
-            If Not Passwordstate.SecurityAdmin.QueryIfSecurityAdminRole("PS Reporting") Then
-                Response.Redirect("/error/nonsecurityadmin.aspx", True)
-            End If
 
             QuerySites()
 

@@ -32,6 +32,11 @@ Public Class OpeningTests
         page.Open(6)
         Assert.Equal(HttpStatusCode.Found, page.Response.StatusCode)
         Assert.Equal("/logon.aspx?ReturnUrl=%2fadmin%2freporting%2fdatareport.aspx%3fReportID%3d6", page.Response.Headers.Location.OriginalString)
+
+        ' A postback sent straight to the page is sent to sign in too, and runs no report.
+        page.Html = OpenedBy("alice", 6)
+        page.PostBack("RunReportButton", "")
+        Assert.Equal("/logon.aspx?ReturnUrl=%2fadmin%2freporting%2fdatareport.aspx%3fReportID%3d6", page.Response.Headers.Location?.OriginalString)
     End Sub
 
     <Fact>
@@ -42,7 +47,17 @@ Public Class OpeningTests
         Assert.Equal(HttpStatusCode.Found, page.Response.StatusCode)
         Assert.Equal("/error/nonsecurityadmin.aspx", page.Response.Headers.Location.OriginalString)
         Assert.Equal(before, Browser.Sql("SELECT COUNT(*) FROM Auditing WHERE UserID = 3"))
+
+        page.Html = OpenedBy("alice", 6)
+        page.PostBack("RunReportButton", "")
+        Assert.Equal("/error/nonsecurityadmin.aspx", page.Response.Headers.Location?.OriginalString)
     End Sub
+
+    Private Shared Function OpenedBy(userName As String, reportID As Integer) As String
+        Dim page As New Browser(userName)
+        page.Open(reportID)
+        Return page.Html
+    End Function
 
     <Fact>
     Public Sub OpeningAReportWritesOneAuditRowAndItsPostBacksNone()
