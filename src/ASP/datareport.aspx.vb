@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
@@ -72,7 +71,7 @@ Namespace ASP
             Dim codeBlock As New RadCodeBlock()
             ' The block renders through a delegate at render time, so its markup is produced when
             ' the page is written rather than stored as fixed child controls.
-            CType(codeBlock, Control).SetRenderMethodDelegate(New RenderMethod(AddressOf RenderStyleCodeBlock))
+            codeBlock.SetRenderMethodDelegate(New RenderMethod(AddressOf RenderStyleCodeBlock))
             parser.AddParsedSubObject(codeBlock)
 
             ' Any event target whose ID contains "ExportButton", including ExportButton2, is sent
@@ -253,10 +252,10 @@ Namespace ASP
 
         Public Sub DataBindDisplayName(sender As Object, e As EventArgs)
             Dim literal As DataBoundLiteralControl = CType(sender, DataBoundLiteralControl)
-            Dim item As Telerik.Web.UI.AutoCompleteBox.DropDownItem = DirectCast(CObj(literal.BindingContainer), Telerik.Web.UI.AutoCompleteBox.DropDownItem)
+            Dim item As Telerik.Web.UI.AutoCompleteBox.DropDownItem = DirectCast(literal.BindingContainer, Telerik.Web.UI.AutoCompleteBox.DropDownItem)
             ' The display name comes from data and is written into the dropdown markup, so it is
             ' HTML-encoded first.
-            literal.SetDataBoundString(0, Convert.ToString(HttpUtility.HtmlEncode(DataBinder.Eval(item.DataItem, "DisplayName")), CultureInfo.CurrentCulture))
+            literal.SetDataBoundString(0, HttpUtility.HtmlEncode(DataBinder.Eval(item.DataItem, "DisplayName")))
         End Sub
 
         Private Function BuildUsersSecurityGroups() As RadAutoCompleteBox
@@ -267,7 +266,7 @@ Namespace ASP
             ' and the chosen token show the same value.
             box.DropDownItemTemplate = New CompiledTemplateBuilder(New BuildTemplateMethod(AddressOf BuildDropDownItemTemplate))
             box.ID = "UsersSecurityGroups"
-            CType(box, RadDataBoundControl).Width = New Unit(323.0R, UnitType.Pixel)
+            box.Width = New Unit(323.0R, UnitType.Pixel)
             box.DropDownWidth = New Unit(323.0R, UnitType.Pixel)
             box.DropDownHeight = New Unit(400.0R, UnitType.Pixel)
             box.Skin = "Metro"
@@ -294,15 +293,15 @@ Namespace ASP
             Sites = combo
             combo.ApplyStyleSheetSkin(Me)
             combo.ID = "Sites"
-            CType(combo, RadDataBoundControl).Skin = "Metro"
-            CType(combo, RadDataBoundControl).Width = New Unit(225.0R, UnitType.Pixel)
+            combo.Skin = "Metro"
+            combo.Width = New Unit(225.0R, UnitType.Pixel)
             combo.MaxHeight = New Unit(300.0R, UnitType.Pixel)
             combo.DropDownWidth = New Unit(334.0R, UnitType.Pixel)
             combo.NoWrap = True
             ' A change of site posts back without running validation. Duration below does not post
             ' back, and its value is read when the report runs.
             combo.AutoPostBack = True
-            CType(combo, ControlItemContainer).CausesValidation = False
+            combo.CausesValidation = False
             combo.Filter = RadComboBoxFilter.Contains
             combo.AllowCustomText = False
             combo.MarkFirstMatch = False
@@ -314,11 +313,11 @@ Namespace ASP
             Duration = combo
             combo.ApplyStyleSheetSkin(Me)
             combo.ID = "Duration"
-            CType(combo, RadDataBoundControl).Skin = "Metro"
-            CType(combo, RadDataBoundControl).Width = New Unit(120.0R, UnitType.Pixel)
+            combo.Skin = "Metro"
+            combo.Width = New Unit(120.0R, UnitType.Pixel)
             combo.AutoPostBack = False
             combo.MaxHeight = New Unit(300.0R, UnitType.Pixel)
-            CType(combo, ControlItemContainer).CausesValidation = False
+            combo.CausesValidation = False
             combo.Filter = RadComboBoxFilter.Contains
             combo.AllowCustomText = False
             combo.MarkFirstMatch = False
@@ -446,15 +445,15 @@ Namespace ASP
             PasswordListComboBox = combo
             combo.ApplyStyleSheetSkin(Me)
             combo.ID = "PasswordListComboBox"
-            CType(combo, RadDataBoundControl).Skin = "Metro"
-            CType(combo, RadDataBoundControl).Width = New Unit(300.0R, UnitType.Pixel)
+            combo.Skin = "Metro"
+            combo.Width = New Unit(300.0R, UnitType.Pixel)
             combo.AutoPostBack = False
             combo.MaxHeight = New Unit(300.0R, UnitType.Pixel)
             ' With checkboxes enabled, several password lists can be checked, and the "check all"
             ' box ticks every list in one click.
             combo.CheckBoxes = True
             combo.EnableCheckAllItemsCheckBox = True
-            CType(combo, ControlItemContainer).CausesValidation = False
+            combo.CausesValidation = False
             combo.DropDownWidth = New Unit(593.0R, UnitType.Pixel)
             combo.NoWrap = True
             combo.Filter = RadComboBoxFilter.Contains
@@ -462,10 +461,10 @@ Namespace ASP
             combo.MarkFirstMatch = False
             ' Shown only while no list is checked.
             combo.EmptyMessage = "All Password Lists"
-            CType(combo, ControlItemContainer).DataTextField = "PasswordList"
+            combo.DataTextField = "PasswordList"
             ' The checked items carry PasswordListID values, while PasswordList supplies the
             ' visible text.
-            CType(combo, ControlItemContainer).DataValueField = "PasswordListID"
+            combo.DataValueField = "PasswordListID"
             Return combo
         End Function
 
@@ -671,10 +670,10 @@ Namespace ASP
             grid.ExportSettings.ExportOnlyData = True
 
             Dim filterMenu As GridFilterMenu = grid.FilterMenu
-            CType(filterMenu, RadDataBoundControl).Skin = "Metro"
-            CType(filterMenu, RadDataBoundControl).EnableTheming = True
-            CType(filterMenu, RadMenu).CollapseAnimation.Type = AnimationType.OutQuint
-            CType(filterMenu, RadMenu).CollapseAnimation.Duration = 200
+            filterMenu.Skin = "Metro"
+            filterMenu.EnableTheming = True
+            filterMenu.CollapseAnimation.Type = AnimationType.OutQuint
+            filterMenu.CollapseAnimation.Duration = 200
 
             AddHandler grid.ColumnCreated, AddressOf RadGrid1_ColumnCreated
             Return grid
@@ -724,9 +723,9 @@ Namespace ASP
             panel.ID = "MainPanel"
             ' A 100% height resolves only because the head style gives html, body and form a
             ' height of 100%.
-            CType(panel, WebControl).Width = New Unit(100.0R, UnitType.Percentage)
-            CType(panel, WebControl).Height = New Unit(100.0R, UnitType.Percentage)
-            CType(panel, WebControl).CssClass = "mainPanel"
+            panel.Width = New Unit(100.0R, UnitType.Percentage)
+            panel.Height = New Unit(100.0R, UnitType.Percentage)
+            panel.CssClass = "mainPanel"
             Dim parser As IParserAccessor = panel
             parser.AddParsedSubObject(New LiteralControl(vbCrLf &
                 "                <div id=""innerPageContainer"" class=""innerPageContainer"" style=""overflow: auto; height: 100%;"">" & vbCrLf &
