@@ -293,8 +293,8 @@ Partial Class admin_reporting_datareport
                 End If
 
                 RadComboBoxItem.Value = dr("PasswordListID")
-                ' Chr(13) puts the tree path on its own line in the tooltip.
-                RadComboBoxItem.ToolTip = dr("Description") & Chr(13) & "(Tree Path = " & dr("TreePath").ToString() & ")"
+                ' vbCr puts the tree path on its own line in the tooltip.
+                RadComboBoxItem.ToolTip = dr("Description") & vbCr & "(Tree Path = " & dr("TreePath").ToString() & ")"
 
                 If dr("ImageFileName").ToString() = "" Then
                     RadComboBoxItem.ImageUrl = "/images/bullet_key.png"
@@ -463,34 +463,34 @@ Partial Class admin_reporting_datareport
             Case 1      ' What passwords a user can see?
                 ' Reports 1, 2, 24 and 25 need a user or group. With none selected the grid gets
                 ' an empty source and the API is not called.
-                If UsersSecurityGroups.Entries.Count = "0" Then
+                If UsersSecurityGroups.Entries.Count = 0 Then
                     RadGrid1.DataSource = New String() {}
                 Else
-                    GetReportFromAPI("1", ReportingAPIKey, "", UsersSecurityGroups.Entries(0).Value.ToString(), "")
+                    GetReportFromAPI("1", ReportingAPIKey, "", UsersSecurityGroups.Entries(0).Value, "")
                 End If
                 Exit Select
             Case 2      ' What passwords a user still knows?
-                If UsersSecurityGroups.Entries.Count = "0" Then
+                If UsersSecurityGroups.Entries.Count = 0 Then
                     RadGrid1.DataSource = New String() {}
                 Else
-                    GetReportFromAPI("2", ReportingAPIKey, "", UsersSecurityGroups.Entries(0).Value.ToString(), Sites.SelectedValue)
+                    GetReportFromAPI("2", ReportingAPIKey, "", UsersSecurityGroups.Entries(0).Value, Sites.SelectedValue)
                 End If
                 Exit Select
             Case 3      ' What has a user been doing lately (audit activity)?
                 ' Reports 3, 4 and 7 still run with no user selected; UserID is then left out,
                 ' covering all users.
-                If UsersSecurityGroups.Entries.Count = "0" Then
+                If UsersSecurityGroups.Entries.Count = 0 Then
                     GetReportFromAPI("3", ReportingAPIKey, Duration.SelectedValue, "", "")
                 Else
-                    GetReportFromAPI("3", ReportingAPIKey, Duration.SelectedValue, UsersSecurityGroups.Entries(0).Value.ToString(), "")
+                    GetReportFromAPI("3", ReportingAPIKey, Duration.SelectedValue, UsersSecurityGroups.Entries(0).Value, "")
                 End If
 
                 Exit Select
             Case 4      ' What failed login attempts have there been?
-                If UsersSecurityGroups.Entries.Count = "0" Then
+                If UsersSecurityGroups.Entries.Count = 0 Then
                     GetReportFromAPI("4", ReportingAPIKey, Duration.SelectedValue, "", Sites.SelectedValue)
                 Else
-                    GetReportFromAPI("4", ReportingAPIKey, Duration.SelectedValue, UsersSecurityGroups.Entries(0).Value.ToString(), Sites.SelectedValue)
+                    GetReportFromAPI("4", ReportingAPIKey, Duration.SelectedValue, UsersSecurityGroups.Entries(0).Value, Sites.SelectedValue)
                 End If
 
                 Exit Select
@@ -501,10 +501,10 @@ Partial Class admin_reporting_datareport
                 GetReportFromAPI("6", ReportingAPIKey, "", "", "")
                 Exit Select
             Case 7      ' What Remote Sessions has a user been doing lately?
-                If UsersSecurityGroups.Entries.Count = "0" Then
+                If UsersSecurityGroups.Entries.Count = 0 Then
                     GetReportFromAPI("7", ReportingAPIKey, Duration.SelectedValue, "", Sites.SelectedValue)
                 Else
-                    GetReportFromAPI("7", ReportingAPIKey, Duration.SelectedValue, UsersSecurityGroups.Entries(0).Value.ToString(), Sites.SelectedValue)
+                    GetReportFromAPI("7", ReportingAPIKey, Duration.SelectedValue, UsersSecurityGroups.Entries(0).Value, Sites.SelectedValue)
                 End If
 
                 Exit Select
@@ -593,19 +593,19 @@ Partial Class admin_reporting_datareport
                 GetReportFromAPI("23", ReportingAPIKey, "", "", Sites.SelectedValue)
                 Exit Select
             Case 24      ' What permissions exist for a user?
-                If UsersSecurityGroups.Entries.Count = "0" Then
+                If UsersSecurityGroups.Entries.Count = 0 Then
                     RadGrid1.DataSource = New String() {}
                 Else
-                    GetReportFromAPI("24", ReportingAPIKey, "", UsersSecurityGroups.Entries(0).Value.ToString(), Sites.SelectedValue)
+                    GetReportFromAPI("24", ReportingAPIKey, "", UsersSecurityGroups.Entries(0).Value, Sites.SelectedValue)
                 End If
                 Exit Select
             Case 25      ' What permissions exist for a Security Group?
-                If UsersSecurityGroups.Entries.Count = "0" Then
+                If UsersSecurityGroups.Entries.Count = 0 Then
                     RadGrid1.DataSource = New String() {}
                 Else
                     ' Report 25 sends the group's display text as SecurityGroupName, not the
                     ' SecurityGroupID held in the entry's value.
-                    GetReportFromAPI("25", ReportingAPIKey, "", "", Sites.SelectedValue, "", UsersSecurityGroups.Entries(0).Text.ToString())
+                    GetReportFromAPI("25", ReportingAPIKey, "", "", Sites.SelectedValue, "", UsersSecurityGroups.Entries(0).Text)
                 End If
                 Exit Select
             Case 26      ' What permissions have changed recently?
@@ -671,24 +671,22 @@ Partial Class admin_reporting_datareport
 
         Dim apiRequest As HttpWebRequest = DirectCast(WebRequest.Create(APIURL), HttpWebRequest)
 
-        ' -1 is an infinite timeout, so the page waits as long as the reporting service takes.
-        ' Some reports, such as report 2, can run for a long time.
-        apiRequest.Timeout = -1
+        ' The page waits as long as the reporting service takes. Some reports, such as report 2,
+        ' can run for a long time.
+        apiRequest.Timeout = System.Threading.Timeout.Infinite
         ' The reporting API key from system settings is sent as a header rather than in the URL.
         apiRequest.Headers.Add("APIKey", ReportingAPIKey)
         apiRequest.Headers.Add("Platform", "UI")
         apiRequest.Method = WebRequestMethods.Http.Get
 
-        Dim count As Integer = 0
         Dim dt As DataTable
-        Dim responseString As String, jsonString As String
+        Dim responseString As String
 
         ' GetResponse throws a WebException for non-success status codes. In that case no data
         ' source is set and the exception reaches the page.
         Dim apiResponse As HttpWebResponse = DirectCast(apiRequest.GetResponse(), HttpWebResponse)
         Using sr As New StreamReader(apiResponse.GetResponseStream())
-            jsonString = sr.ReadToEnd()
-            responseString = jsonString.ToString()
+            responseString = sr.ReadToEnd()
 
             ' The response must be a JSON array of flat objects. Json.NET builds the columns from
             ' the property names, which RadGrid1_ColumnCreated matches by UniqueName.
